@@ -14,8 +14,8 @@ Module modMain
         End If
         Dim FileSize As Long = FileLen(file)
         Dim NomDuFichier As String = nomFichier(file)
-        ' Every ".pgn" in the path is replaced, ignoring case.
-        Dim FichierConverti As String = Replace(file, ".pgn", "_converted.pgn", , , CompareMethod.Text)
+        ' The file's extension is replaced, so the output never stands in the input's place.
+        Dim FichierConverti As String = Left(file, Len(file) - Len(System.IO.Path.GetExtension(file))) & "_converted.pgn"
         If My.Computer.FileSystem.FileExists(FichierConverti) Then
             ' Games are appended to the output, so an old copy has to go first.
             My.Computer.FileSystem.DeleteFile(FichierConverti)
@@ -44,8 +44,9 @@ Module modMain
                     bEstDansVar = False
                     Entete = CurLine & vbNewLine
                 Else
-                    ' Header tags contain quotes, so only quote-free lines can be movetext.
-                    If CurLine <> "" And InStr(CurLine, Chr(34)) = 0 And (InStr(CurLine, "{", CompareMethod.Text) > 0 Or InStr(CurLine, "}", CompareMethod.Text) > 0 Or InStr(CurLine, "%eval", CompareMethod.Text) > 0 Or InStr(CurLine, "%emt", CompareMethod.Text) > 0 Or CurLine = "1/2-1/2" Or CurLine = "1-0" Or CurLine = "0-1" Or bEstDansVar = True) Then
+                    ' Header tags contain quotes, so only quote-free lines can be movetext; one
+                    ' that doesn't start with "[" is movetext even if it holds moves alone.
+                    If CurLine <> "" And InStr(CurLine, Chr(34)) = 0 And (moduleExperience.gauche(CurLine, 1) <> "[" Or InStr(CurLine, "{", CompareMethod.Text) > 0 Or InStr(CurLine, "}", CompareMethod.Text) > 0 Or InStr(CurLine, "%eval", CompareMethod.Text) > 0 Or InStr(CurLine, "%emt", CompareMethod.Text) > 0 Or CurLine = "1/2-1/2" Or CurLine = "1-0" Or CurLine = "0-1" Or bEstDansVar = True) Then
                         If bEstDansVar = True Or InStr(CurLine, "%evp", CompareMethod.Text) > 0 Then
                             ' A variation carries on over later lines until one starts move 1.
                             If moduleExperience.gauche(CurLine, 2) = "1." Or moduleExperience.gauche(CurLine, 3) = "1. " Or InStr(CurLine, " 1.", CompareMethod.Text) > 0 Then
@@ -83,7 +84,8 @@ Module modMain
                 End While
                 ' on supprime les variantes
                 While InStr(CurLines(d), "(") > 0 And InStr(CurLines(d), ")") > 0 And CurLines(d).IndexOf("(") < CurLines(d).IndexOf(")")
-                    CurStr = CurLines(d).Substring(CurLines(d).IndexOf("("))
+                    ' The innermost variation goes first, so a nested one is cut out whole.
+                    CurStr = CurLines(d).Substring(CurLines(d).LastIndexOf("(", CurLines(d).IndexOf(")")))
                     CurStr = CurStr.Substring(0, CurStr.IndexOf(")") + 1)
                     CurLines(d) = Trim(Replace(CurLines(d), CurStr, ""))
                 End While
@@ -119,9 +121,9 @@ Module modMain
                         CurEval = CStr(DateDiff(DateInterval.Second, CDate("00:00:00"), CDate(CurEval)))
                         CurLines(d) = Trim(Replace(CurLines(d), CurStr, CurEval))
                     ElseIf InStr(CurLines(d), ":") > 0 And InStr(CurLines(d), "m}") > 0 Then
-                        ' The last word of the segment is taken, so "{1:05m}" gives "1:05m", which
-                        ' becomes "00:1:05" and then 65 seconds.
-                        CurStr = Replace(CurLines(d).Substring(CurLines(d).LastIndexOf(" ") + 1), "}", "")
+                        ' The last word of the segment, after its space or brace, is taken, so
+                        ' "{1:05m}" gives "1:05m", which becomes "00:1:05" and then 65 seconds.
+                        CurStr = Replace(CurLines(d).Substring(CurLines(d).LastIndexOfAny({" "c, "{"c}) + 1), "}", "")
                         If InStr(CurStr, "m", CompareMethod.Text) > 0 Then
                             CurEval = "00:" & Replace(CurStr, "m", "")
                             CurEval = CStr(DateDiff(DateInterval.Second, CDate("00:00:00"), CDate(CurEval)))

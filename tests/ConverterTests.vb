@@ -34,21 +34,30 @@ Public Class ConverterTests
         Dim fichier As String = Path.Combine(dossier, "c.pgn")
         File.WriteAllText(fichier, String.Join(vbCrLf, {
             "[Event ""One""]", "[White ""A""]", "[Result ""1-0""]", "",
-            "{Intro text} 1. e4 {[%eval 35,21] [%emt 0:01:05]} e5 {[%eval -120,18]} 2. Nf3 {+0.12/20 1:05m} (2. f4 exf4) Nc6 {[%eval 0,20]} 3. Bb5 {a plain note} 1-0",
+            "{Intro text} 1. e4 {[%eval 35,21] [%emt 0:01:05]} e5 {[%eval -120,18]} 2. Nf3 {+0.12/20 1:05m} (2. f4 exf4) Nc6 {[%eval 0,20]} 3. Bb5 {a plain note} a6 (3... Nf6 {[%eval 10,5]}) {1:05m} 1-0",
             "",
             "[Event ""Two""]", "[Result ""1/2-1/2""]", "",
             "{[%evp 0,20,35,40,", "38,42,50,", "61]}",
-            "1. d4 d5 {draw accepted} 1/2-1/2", ""}))
+            "1. d4 d5 {draw accepted} 1/2-1/2", "",
+            "[Event ""Three""]", "", "1. e4 e5 2. Nf3 Nc6", "3. Bb5 a6 *", ""}))
         File.WriteAllText(Path.Combine(dossier, "c_converted.pgn"), "old output" & vbCrLf)
 
         Dim sortie As String = Lancer(fichier)
 
-        Assert.Equal(String.Join(vbCrLf, {
+        Dim attendu As String = String.Join(vbCrLf, {
             "[Event ""One""]", "[White ""A""]", "[Result ""1-0""]", "",
-            "1. e4 {+0.35/21 65} e5 {-1.20/18} 2. Nf3 {+0.12/20 65} Nc6 {0.00/20} 3. Bb5 1-0", "",
+            "1. e4 {+0.35/21 65} e5 {-1.20/18} 2. Nf3 {+0.12/20 65} Nc6 {0.00/20} 3. Bb5 a6 {65} 1-0", "",
             "[Event ""Two""]", "[Result ""1/2-1/2""]", "",
-            "1. d4 d5 1/2-1/2", "", ""}), File.ReadAllText(Path.Combine(dossier, "c_converted.pgn")))
-        Assert.Contains("Converted games : 2", sortie)
+            "1. d4 d5 1/2-1/2", "",
+            "[Event ""Three""]", "", "1. e4 e5 2. Nf3 Nc6 3. Bb5 a6 *", "", ""})
+        Assert.Equal(attendu, File.ReadAllText(Path.Combine(dossier, "c_converted.pgn")))
+        Assert.Contains("Converted games : 3", sortie)
+
+        ' Another extension: the input stays and the output is still <name>_converted.pgn.
+        File.Copy(fichier, Path.Combine(dossier, "d.txt"))
+        Lancer(Path.Combine(dossier, "d.txt"))
+        Assert.True(File.Exists(Path.Combine(dossier, "d.txt")))
+        Assert.Equal(attendu, File.ReadAllText(Path.Combine(dossier, "d_converted.pgn")))
     End Sub
 
     <Fact>
