@@ -28,7 +28,7 @@ Module modMain
         Dim d As Integer
         Dim CurStr As String
         Dim CurEval As String
-        Dim CurElo As Integer
+        Dim CurDepth As Integer
         Dim CurEvalFloat As Single
         Dim CurLines() As String
         Dim ReadFile As New System.IO.StreamReader(file)
@@ -103,9 +103,9 @@ Module modMain
                         ' The tag reads as "[%eval score,depth]" with the score in hundredths, so
                         ' "[%eval 35,21]" becomes "+0.35/21" and "-120,18" becomes "-1.20/18"; a
                         ' zero score gets no plus sign.
-                        CurElo = CInt(CurEval.Substring(CurEval.IndexOf(",") + 1))
+                        CurDepth = CInt(CurEval.Substring(CurEval.IndexOf(",") + 1))
                         CurEvalFloat = CInt(CurEval.Substring(0, CurEval.IndexOf(","))) / 100
-                        If CurEvalFloat > 0 Then CurEval = "+" & Format(CurEvalFloat, "0.00") & "/" & Format(CurElo, "0") Else CurEval = Format(CurEvalFloat, "0.00") & "/" & Format(CurElo, "0")
+                        If CurEvalFloat > 0 Then CurEval = "+" & Format(CurEvalFloat, "0.00") & "/" & Format(CurDepth, "0") Else CurEval = Format(CurEvalFloat, "0.00") & "/" & Format(CurDepth, "0")
                         ' Format uses the current culture, so a comma decimal separator is turned
                         ' into a dot.
                         CurEval = Replace(CurEval, ",", ".")
