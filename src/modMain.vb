@@ -15,7 +15,7 @@ Module modMain
         Dim FileSize As Long = FileLen(file)
         Dim NomDuFichier As String = nomFichier(file)
         ' The file's extension is replaced, so the output never stands in the input's place.
-        Dim FichierConverti As String = Left(file, Len(file) - Len(System.IO.Path.GetExtension(file))) & "_converted.pgn"
+        Dim FichierConverti As String = moduleExperience.gauche(file, Len(file) - Len(System.IO.Path.GetExtension(file))) & "_converted.pgn"
         If My.Computer.FileSystem.FileExists(FichierConverti) Then
             ' Games are appended to the output, so an old copy has to go first.
             My.Computer.FileSystem.DeleteFile(FichierConverti)
